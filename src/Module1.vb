@@ -16,7 +16,6 @@ Module Module1
     End Sub
     Private Function CreatePrincipal(ByVal UserName As String) As GenericPrincipal
         Dim identity As New GenericIdentity(UserName)
-        Dim p As New GenericPrincipal(identity, Nothing)
-        Return p
+        Return New GenericPrincipal(identity, Nothing)
     End Function
 End Module
