@@ -4,7 +4,6 @@ Imports System.Security.Principal
 Module Module1
 
     Sub Main()
-        Dim securityAspect As New AOPSecurity
         ' A GenericIdentity with a non-empty name reports IsAuthenticated as true, so this user
         ' passes the sign-in check.
         My.User.CurrentPrincipal = CreatePrincipal("Tom.Talker")
