@@ -7,7 +7,7 @@ Public Class BusinessLayer
     ''' </summary>
     <AOPSecurity.ValidateBusinessUnit> _
     Public Shared Sub CreateRequisiton(ByVal BusinessUnit As String)
-          Dim msg As String = "Requisition Authorized for {0} in business unit {1}"
+        Dim msg As String = "Requisition Authorized for {0} in business unit {1}"
         Trace.WriteLine(String.Format(msg, My.User.CurrentPrincipal.Identity.Name, BusinessUnit))
     End Sub
 
